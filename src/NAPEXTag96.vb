@@ -17,15 +17,15 @@ Public Class NAPEXTag96
 #Region "Constant"
     Public Const UriRegexPatternPrefix As String = "urn:napex:tag:" & UriTagType & ":"
 
-    Private Const RegexPattern_FilterValue As String = "^[0-3]$"
-    Private Const RegexPattern_TagType As String = "^(1[0-5]|[0-9])$"
-    Private Const RegexPattern_CompanyCode As String = "^(?:[1-9]|[1-5][0-9]|6[0-3])$"
-    Private Const RegexPattern_Location As String = "^(?:[1-9]|[1-5][0-9]|6[0-3])$"
-    Private Const RegexPattern_Line As String = "^(25[0-5]|2[0-4][0-9]|1?[0-9]?[0-9])$"
-    Private Const RegexPattern_Station As String = "^(25[0-5]|2[0-4][0-9]|1?[0-9]?[0-9])$"
-    Private Const RegexPattern_Year As String = "^(202[4-9]|20[3-9][0-9]|20[4-9][0-9]|20[5-9][0-9]|20[6-9][0-9]|20[7-9][0-9]|20[8-9][0-9]|20[9-9][0-9]|21[0-9][0-9]|22[0-9][0-9]|23[0-9][0-9]|24[0-9][0-9]|25[0-9][0-9]|26[0-9][0-9]|27[0-9][0-9]|28[0-9][0-9]|29[0-9][0-9]|30[0-9][0-9]|31[0-9][0-9]|32[0-9][0-9]|33[0-9][0-9]|34[0-9][0-9]|35[0-9][0-9]|36[0-9][0-9]|37[0-9][0-9]|38[0-9][0-9]|39[0-9][0-9]|40[0-8][0-9]|409[0-5])$"
-    Private Const RegexPattern_DOY As String = "^(?:[1-9]|[1-9][0-9]|[12][0-9]{2}|3[0-5][0-9]|36[0-6])$"
-    Private Const RegexParrern_RefNbr As String = "^(104857[0-5]|104856\d|10485[0-5]\d|1048[0-4]\d{2}|104[0-7]\d{3}|10[0-3]\d{4}|[1-9]\d{0,5})$"
+    Private Const RegexPattern_FilterValue As String = "[0-3]"
+    Private Const RegexPattern_TagType As String = "(1[0-5]|[0-9])"
+    Private Const RegexPattern_CompanyCode As String = "(?:[1-9]|[1-5][0-9]|6[0-3])"
+    Private Const RegexPattern_Location As String = "(?:[1-9]|[1-5][0-9]|6[0-3])"
+    Private Const RegexPattern_Line As String = "(25[0-5]|2[0-4][0-9]|1?[0-9]?[0-9])"
+    Private Const RegexPattern_Station As String = "(25[0-5]|2[0-4][0-9]|1?[0-9]?[0-9])"
+    Private Const RegexPattern_Year As String = "(202[4-9]|20[3-9][0-9]|20[4-9][0-9]|20[5-9][0-9]|20[6-9][0-9]|20[7-9][0-9]|20[8-9][0-9]|20[9-9][0-9]|21[0-9][0-9]|22[0-9][0-9]|23[0-9][0-9]|24[0-9][0-9]|25[0-9][0-9]|26[0-9][0-9]|27[0-9][0-9]|28[0-9][0-9]|29[0-9][0-9]|30[0-9][0-9]|31[0-9][0-9]|32[0-9][0-9]|33[0-9][0-9]|34[0-9][0-9]|35[0-9][0-9]|36[0-9][0-9]|37[0-9][0-9]|38[0-9][0-9]|39[0-9][0-9]|40[0-8][0-9]|409[0-5])"
+    Private Const RegexPattern_DOY As String = "(?:[1-9]|[1-9][0-9]|[12][0-9]{2}|3[0-5][0-9]|36[0-6])"
+    Private Const RegexParrern_RefNbr As String = "(104857[0-5]|104856\d|10485[0-5]\d|1048[0-4]\d{2}|104[0-7]\d{3}|10[0-3]\d{4}|[1-9]\d{0,5})"
 
     ''' <summary>
     ''' Field order in the body must match the split indexes used in ParseTagEncodingURI.
@@ -251,8 +251,8 @@ Public Class NAPEXTag96
     End Property
     Public Overrides Function GetEncodingString() As String
         ' {0:D} writes the enum as its number, so a Pallet tag encodes as "2." followed by
-        ' UniqueData.
-        Return String.Format("{0:D}.{1}", FilterValue, UniqueData)
+        ' TagType and UniqueData.
+        Return String.Format("{0:D}.{1}.{2}", FilterValue, TagType, UniqueData)
     End Function
 
     Public Function GetDisplayString() As String
@@ -289,28 +289,28 @@ Public Class NAPEXTag96
     Public Function isTagValid(ByVal RFIDTag96 As NAPEXTag96) As Boolean
         Dim checkResult As Boolean = True
 
-        checkResult = Regex.IsMatch(CStr(RFIDTag96.TagType), RegexPattern_TagType) 'Short
+        checkResult = Regex.IsMatch(CStr(RFIDTag96.TagType), "^" & RegexPattern_TagType & "$") 'Short
 
         If checkResult = True Then
-            checkResult = Regex.IsMatch(CStr(RFIDTag96.CompanyCode), RegexPattern_CompanyCode) 'Short
+            checkResult = Regex.IsMatch(CStr(RFIDTag96.CompanyCode), "^" & RegexPattern_CompanyCode & "$") 'Short
         End If
         If checkResult = True Then
-            checkResult = Regex.IsMatch(CStr(RFIDTag96.Location), RegexPattern_Location)  'Short
+            checkResult = Regex.IsMatch(CStr(RFIDTag96.Location), "^" & RegexPattern_Location & "$")  'Short
         End If
         If checkResult = True Then
-            checkResult = Regex.IsMatch(CStr(RFIDTag96.Line), RegexPattern_Line)  'Short
+            checkResult = Regex.IsMatch(CStr(RFIDTag96.Line), "^" & RegexPattern_Line & "$")  'Short
         End If
         If checkResult = True Then
-            checkResult = Regex.IsMatch(CStr(RFIDTag96.Station), RegexPattern_Station)  'Short
+            checkResult = Regex.IsMatch(CStr(RFIDTag96.Station), "^" & RegexPattern_Station & "$")  'Short
         End If
         If checkResult = True Then
-            checkResult = Regex.IsMatch(CStr(RFIDTag96.Year), RegexPattern_Year)  'Short
+            checkResult = Regex.IsMatch(CStr(RFIDTag96.Year), "^" & RegexPattern_Year & "$")  'Short
         End If
         If checkResult = True Then
-            checkResult = Regex.IsMatch(CStr(RFIDTag96.DOY), RegexPattern_DOY)    'Short
+            checkResult = Regex.IsMatch(CStr(RFIDTag96.DOY), "^" & RegexPattern_DOY & "$")    'Short
         End If
         If checkResult = True Then
-            checkResult = Regex.IsMatch(CStr(RFIDTag96.ReferenceNbr), RegexParrern_RefNbr)    'Integer
+            checkResult = Regex.IsMatch(CStr(RFIDTag96.ReferenceNbr), "^" & RegexParrern_RefNbr & "$")    'Integer
         End If
 
         Return checkResult
@@ -473,7 +473,7 @@ Public Class NAPEXTag96
         If Regex.Match(Uri, UriRegexPatternTag).Success Then
             ' <NApex Tag>.<FilterValue>.<TagType>.<CompanyCode>.<Location>.<Line>.<Station>.<Year>.<DOY>.<ReferenceNbr>
 
-            Dim splitStrs() As String = Uri.Split(":"c)(5).Split("."c)
+            Dim splitStrs() As String = Uri.Split(":"c)(4).Split("."c)
             Dim FilterValue As FilterValues = CType(CByte(splitStrs(0)), FilterValues)
             Dim TagType As UShort = CType(CUInt(splitStrs(1)), UShort)
             Dim CompanyCode As UShort = CType(CUInt(splitStrs(2)), UShort)
