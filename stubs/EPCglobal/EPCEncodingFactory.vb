@@ -12,21 +12,17 @@ Namespace NorthernApex.RFID.EPCglobal
         Private Shared ReadOnly mSubFactories As New List(Of NonEPCTagSubFactory)
 
         Public Shared Sub Register(ByVal SubFactory As NonEPCTagSubFactory)
-            SyncLock mSubFactories
-                If Not mSubFactories.Contains(SubFactory) Then mSubFactories.Add(SubFactory)
-            End SyncLock
+            If Not mSubFactories.Contains(SubFactory) Then mSubFactories.Add(SubFactory)
         End Sub
 
         ''' <summary>The first sub-factory that takes the AFI and gives a tag wins.</summary>
         Friend Shared Function Create(ByVal Gen2PC As UShort, ByVal EPCData() As UShort) As NonEPCTag
-            SyncLock mSubFactories
-                For Each subFactory As NonEPCTagSubFactory In mSubFactories
-                    If subFactory.IsValidAFI(GetAFIFromPC(Gen2PC)) Then
-                        Dim tag As NonEPCTag = subFactory.Create(Gen2PC, EPCData)
-                        If tag IsNot Nothing Then Return tag
-                    End If
-                Next
-            End SyncLock
+            For Each subFactory As NonEPCTagSubFactory In mSubFactories
+                If subFactory.IsValidAFI(GetAFIFromPC(Gen2PC)) Then
+                    Dim tag As NonEPCTag = subFactory.Create(Gen2PC, EPCData)
+                    If tag IsNot Nothing Then Return tag
+                End If
+            Next
             Return Nothing
         End Function
     End Class
