@@ -15,7 +15,7 @@ Namespace NorthernApex.RFID
         ''' <summary>The low byte of the PC word.</summary>
         Public ReadOnly Property AFI As Byte
             Get
-                Return CByte(mProtocolControl And &HFF)
+                Return EPCglobal.TDS.GetAFIFromPC(mProtocolControl)
             End Get
         End Property
 
