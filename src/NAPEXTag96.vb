@@ -78,7 +78,7 @@ Public Class NAPEXTag96
     Public Const MaxDOYLength As ULong = 3
 
     Public Const MinRefNbrValue As ULong = 1
-    Public Const MaxRefNbrValue As ULong = 10048575
+    Public Const MaxRefNbrValue As ULong = 1048575
     Public Const MaxRefNbrLength As ULong = 7
 
     ''' <summary>
@@ -241,7 +241,8 @@ Public Class NAPEXTag96
             Dim DOY As Short = CShort(Me.GetEPCField("DOY", 28, 20, MinDOYValue, MaxDOYValue))
             Dim ReferenceNbr As Integer = CInt(Me.GetEPCField("ReferenceNbr", 19, 0, MinRefNbrValue, MaxRefNbrValue))
 
-            Return CStr(CompanyCode & CStr(Location) & CStr(Line) & CStr(Station) & CStr(Year) & CStr(DOY) & CStr(ReferenceNbr))
+            ' Each field is padded to its full width, so no two tags give the same digits.
+            Return String.Format("{0:D2}{1:D2}{2:D3}{3:D3}{4:D4}{5:D3}{6:D7}", CompanyCode, Location, Line, Station, Year, DOY, ReferenceNbr)
         End Get
     End Property
     Public ReadOnly Property UniqueData As String
@@ -397,8 +398,11 @@ Public Class NAPEXTag96
 
             If (Tag IsNot Nothing) Then
                 ' The tag is rebuilt from the PC word and EPC data, so the constructor's AFI check
-                ' applies to whatever the hex decoded to.
-                CabTag96 = New NAPEXTag96(Tag.ProtocolControl, Tag.GetEPCData)
+                ' applies to whatever the hex decoded to, and a tag it refuses gives Nothing.
+                Try
+                    CabTag96 = New NAPEXTag96(Tag.ProtocolControl, Tag.GetEPCData)
+                Catch ex As ArgumentException
+                End Try
             End If
 
             ' A tag whose fields fall outside their ranges is discarded and Nothing is returned.
@@ -546,7 +550,7 @@ Public Class NAPEXTag96
             Catch
                 Return False
             End Try
-            Return True
+            Return NAPEXTag96Factory.Instance.IsValidAFI(AFI)
         End If
     End Function
 
@@ -575,7 +579,7 @@ Public Class NAPEXTag96
         End If
     End Sub
     Protected Friend Sub New()
-        Me.New(&H4108US, New UShort(7) {})
+        Me.New(&H3108US, New UShort(5) {})
     End Sub
 
     ''' <summary>

@@ -26,15 +26,57 @@ Public Class NAPEXTag96Tests
         End Sub
     End Class
 
+    ''' <summary>Another NApex tag type, on AFI &amp;H0B, that the same hex reader decodes.</summary>
+    Private Class OtherTag
+        Inherits NApex.NApexTag
+        Public Sub New(ByVal Gen2PC As UShort, ByVal EPCData() As UShort)
+            MyBase.New(96, Gen2PC, EPCData)
+        End Sub
+        Protected Overrides ReadOnly Property _EncodingScheme As String
+            Get
+                Return "Other-96"
+            End Get
+        End Property
+        Protected Overrides ReadOnly Property _UriTagType As String
+            Get
+                Return "other-96"
+            End Get
+        End Property
+        Public Overrides Function GetEncodingString() As String
+            Return "0"
+        End Function
+    End Class
+
+    Private Class OtherTagFactory
+        Inherits NonEPCTagSubFactory
+        Public Overrides Function IsValidAFI(ByVal AFI As Byte) As Boolean
+            Return AFI = &HB
+        End Function
+        Public Overrides Function IsValidTagEncoding(ByVal Uri As String) As Boolean
+            Return False
+        End Function
+        Public Overrides Function Create(ByVal Gen2PC As UShort, ByVal EPCData() As UShort) As NonEPCTag
+            Return New OtherTag(Gen2PC, EPCData)
+        End Function
+        Public Overrides Function Create(ByVal NumBits As Integer, ByVal Gen2PC As UShort, ByVal EPCData() As UShort) As NonEPCTag
+            Return New OtherTag(Gen2PC, EPCData)
+        End Function
+        Public Overrides Function ParseTagEncodingUri(ByVal Uri As String) As NonEPCTag
+            Return Nothing
+        End Function
+    End Class
+
     <Fact>
     Public Sub BuildsTagFromItsFields()
         Dim tag As NAPEXTag96 = NewPalletTag()
         Assert.Equal(PalletPC, tag.ProtocolControl)
         Assert.Equal(PalletWords, tag.GetEPCData())
-        Assert.Equal("1020304020251001234", tag.UniqueID)
+        Assert.Equal("102003004020251000001234", tag.UniqueID)
+        Assert.NotEqual(New NAPEXTag96(NAPEXTag96.FilterValues.Pallet, 1, 1, 11, 30, 40, 2025, 100, 1234).UniqueID,
+                        New NAPEXTag96(NAPEXTag96.FilterValues.Pallet, 1, 11, 1, 30, 40, 2025, 100, 1234).UniqueID)
         Assert.Equal("10.20.30.40.2025.100.1234", tag.GetDisplayString())
         Assert.Throws(Of EPCFieldOutOfRangeException)(Function() New NAPEXTag96(NAPEXTag96.FilterValues.Pallet, 1, 64, 20, 30, 40, 2025, 100, 1234))
-        ' Inside MaxRefNbrValue but wider than the field's 20 bits.
+        ' Above MaxRefNbrValue, all that the field's 20 bits hold.
         Assert.Throws(Of EPCFieldOutOfRangeException)(Function() New NAPEXTag96(NAPEXTag96.FilterValues.Pallet, 1, 10, 20, 30, 40, 2025, 100, 1048576))
     End Sub
 
@@ -52,8 +94,10 @@ Public Class NAPEXTag96Tests
     <Fact>
     Public Sub ConvertsHexToTag()
         NAPEXTag96Factory.Register()
+        NonEPCTagFactory.Register(New OtherTagFactory())
         AssertPalletFields(NAPEXTag96.TryConvertTagHexTo_NAPEXTag96("310a.00000025283c50fd264004d2"))
         Assert.Null(NAPEXTag96.TryConvertTagHexTo_NAPEXTag96(""))
+        ' Another type's tag, on AFI &H0B.
         Assert.Null(NAPEXTag96.TryConvertTagHexTo_NAPEXTag96("310B.00000025283C50FD264004D2"))
         Assert.Null(NAPEXTag96.TryConvertTagHexTo_NAPEXTag96("310A.00000025283C50FD200004D2"))
     End Sub
