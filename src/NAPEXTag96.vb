@@ -25,7 +25,7 @@ Public Class NAPEXTag96
     Private Const RegexPattern_Station As String = "(25[0-5]|2[0-4][0-9]|1?[0-9]?[0-9])"
     Private Const RegexPattern_Year As String = "(202[4-9]|20[3-9][0-9]|20[4-9][0-9]|20[5-9][0-9]|20[6-9][0-9]|20[7-9][0-9]|20[8-9][0-9]|20[9-9][0-9]|21[0-9][0-9]|22[0-9][0-9]|23[0-9][0-9]|24[0-9][0-9]|25[0-9][0-9]|26[0-9][0-9]|27[0-9][0-9]|28[0-9][0-9]|29[0-9][0-9]|30[0-9][0-9]|31[0-9][0-9]|32[0-9][0-9]|33[0-9][0-9]|34[0-9][0-9]|35[0-9][0-9]|36[0-9][0-9]|37[0-9][0-9]|38[0-9][0-9]|39[0-9][0-9]|40[0-8][0-9]|409[0-5])"
     Private Const RegexPattern_DOY As String = "(?:[1-9]|[1-9][0-9]|[12][0-9]{2}|3[0-5][0-9]|36[0-6])"
-    Private Const RegexParrern_RefNbr As String = "(104857[0-5]|104856\d|10485[0-5]\d|1048[0-4]\d{2}|104[0-7]\d{3}|10[0-3]\d{4}|[1-9]\d{0,5})"
+    Private Const RegexPattern_RefNbr As String = "(104857[0-5]|104856\d|10485[0-5]\d|1048[0-4]\d{2}|104[0-7]\d{3}|10[0-3]\d{4}|[1-9]\d{0,5})"
 
     ''' <summary>
     ''' Field order in the body must match the split indexes used in ParseTagEncodingURI.
@@ -38,7 +38,7 @@ Public Class NAPEXTag96
                                                      RegexPattern_Station & "\." &
                                                      RegexPattern_Year & "\." &
                                                      RegexPattern_DOY & "\." &
-                                                     RegexParrern_RefNbr
+                                                     RegexPattern_RefNbr
     ''' <summary>
     ''' (?i) makes only the prefix case-insensitive. (?-i) switches it off again before the dotted
     ''' numeric body.
@@ -311,7 +311,7 @@ Public Class NAPEXTag96
             checkResult = Regex.IsMatch(CStr(RFIDTag96.DOY), "^" & RegexPattern_DOY & "$")    'Short
         End If
         If checkResult = True Then
-            checkResult = Regex.IsMatch(CStr(RFIDTag96.ReferenceNbr), "^" & RegexParrern_RefNbr & "$")    'Integer
+            checkResult = Regex.IsMatch(CStr(RFIDTag96.ReferenceNbr), "^" & RegexPattern_RefNbr & "$")    'Integer
         End If
 
         Return checkResult
