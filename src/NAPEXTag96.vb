@@ -15,7 +15,7 @@ Public Class NAPEXTag96
 
     Public Const NumBits As Integer = 96
 #Region "Constant"
-    Public Const UriRegexPatternPrefix As String = "urn:napex:tag:" & UriTagType & ":"
+    Public Const UriRegexPatternPrefix As String = UriNApexTagTypePrefix & UriTagType & ":"
 
     Private Const RegexPattern_FilterValue As String = "[0-3]"
     Private Const RegexPattern_TagType As String = "(1[0-5]|[0-9])"

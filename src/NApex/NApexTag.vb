@@ -47,7 +47,7 @@ Namespace NApex
         ''' <summary>
         ''' All Northern Apex Tags share the same Uri TagType prefix.
         ''' </summary>        
-        Public Const UriNApexTagTypePrefix As String = "urn:napex:tag:"
+        Public Const UriNApexTagTypePrefix As String = "urn:" & UrnNApexNamespaceId & ":tag:"
 
         ''' <summary>
         ''' Regex pattern for allowed characters in a Northern Apex Uri Tag type.
@@ -62,12 +62,12 @@ Namespace NApex
         ''' <summary>
         ''' Regex pattern for an Northern Apex Uri Tag.
         ''' </summary>
-        Public Const UriNApexTagEncodingRegexPattern As String = "^urn:napex:tag:[a-z]+-[0-9]+:.+$"
+        Public Const UriNApexTagEncodingRegexPattern As String = "^" & UriNApexTagTypePrefix & UriNApexTagTypeRegexPattern & ":" & UriNApexTagBodyRegexPattern & "$"
 
         ''' <summary>
         ''' This is the full encoding pattern without the "urn:napex:tag:" prefix.
         ''' </summary>
-        Public Const UriNApexTagEncodingRegexPatternTagShort As String = "^[a-z]+-[0-9]+:.+$"
+        Public Const UriNApexTagEncodingRegexPatternTagShort As String = "^" & UriNApexTagTypeRegexPattern & ":" & UriNApexTagBodyRegexPattern & "$"
 
         ''' <summary>
         ''' The Uri Tag Type for this Tag
