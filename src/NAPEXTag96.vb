@@ -247,7 +247,7 @@ Public Class NAPEXTag96
     End Property
     Public ReadOnly Property UniqueData As String
         Get
-            Return String.Format("{0}.{1}.{2}.{3}.{4}.{5}.{6}", CompanyCode.ToString, Location.ToString, Line.ToString, Station.ToString, Year.ToString, DOY.ToString, ReferenceNbr.ToString)
+            Return String.Format("{0}.{1}.{2}.{3}.{4}.{5}.{6}", CompanyCode, Location, Line, Station, Year, DOY, ReferenceNbr)
         End Get
     End Property
     Public Overrides Function GetEncodingString() As String
@@ -257,7 +257,7 @@ Public Class NAPEXTag96
     End Function
 
     Public Function GetDisplayString() As String
-        Return String.Format("{0}", UniqueData)
+        Return UniqueData
     End Function
 
     ''' <summary>
@@ -276,11 +276,10 @@ Public Class NAPEXTag96
         Return Compare(Me, other) = 0
     End Function
     ''' <summary>
-    ''' Both arguments are cast to EPCMemory, so ordering and equality follow the EPC memory
-    ''' comparison, not the decoded field values.
+    ''' Ordering and equality follow the EPC memory comparison, not the decoded field values.
     ''' </summary>
     Public Shared Function Compare(ByVal v1 As NApexTag, ByVal v2 As NApexTag) As Integer
-        Return EPCMemory.Compare(CType(v1, EPCMemory), CType(v2, EPCMemory))
+        Return EPCMemory.Compare(v1, v2)
     End Function
 
     ''' <summary>
@@ -288,9 +287,7 @@ Public Class NAPEXTag96
     ''' the same patterns the URN body uses.
     ''' </summary>
     Public Function isTagValid(ByVal RFIDTag96 As NAPEXTag96) As Boolean
-        Dim checkResult As Boolean = True
-
-        checkResult = Regex.IsMatch(CStr(RFIDTag96.TagType), "^" & RegexPattern_TagType & "$") 'Short
+        Dim checkResult As Boolean = Regex.IsMatch(CStr(RFIDTag96.TagType), "^" & RegexPattern_TagType & "$") 'Short
 
         If checkResult = True Then
             checkResult = Regex.IsMatch(CStr(RFIDTag96.CompanyCode), "^" & RegexPattern_CompanyCode & "$") 'Short
@@ -320,11 +317,9 @@ Public Class NAPEXTag96
 #Region "NAPEXTag Parsing and Validation Functions"
 
     Public Function IsValid() As Boolean
-        Dim _valid As Boolean = True
-
         ' Fields are checked in bit order and checking stops at the first failure. Reserved_1 and
         ' the filter value are not checked here.
-        _valid = MyBase.IsEPCFieldInRange("TagType", 72, 69, MinTagTypeValue, MaxTagTypeValue)
+        Dim _valid As Boolean = MyBase.IsEPCFieldInRange("TagType", 72, 69, MinTagTypeValue, MaxTagTypeValue)
         If (_valid) Then
             _valid = MyBase.IsEPCFieldInRange("CompanyCode", 68, 63, MinCompanyCodeValue, MaxCompanyCodeValue)
         End If
@@ -383,7 +378,7 @@ Public Class NAPEXTag96
         Else
             ' The factory may return any registered tag type. TryCast gives Nothing when the hex
             ' did not decode as a NAPEXTag96.
-            Return TryCast(CObj(TryConvertTagDataToEPCEncoding(Gen2PC, EPCData)), NAPEXTag96)
+            Return TryCast(TryConvertTagDataToEPCEncoding(Gen2PC, EPCData), NAPEXTag96)
         End If
     End Function
 
@@ -391,10 +386,8 @@ Public Class NAPEXTag96
         If String.IsNullOrEmpty(HexString) Then
             Return Nothing
         Else
-            Dim Tag As EPCEncoding = Nothing
+            Dim Tag As EPCEncoding = TryConvertTagHexTo_EPCEncoding(HexString)
             Dim CabTag96 As NAPEXTag96 = Nothing
-
-            Tag = TryConvertTagHexTo_EPCEncoding(HexString)
 
             If (Tag IsNot Nothing) Then
                 ' The tag is rebuilt from the PC word and EPC data, so the constructor's AFI check
@@ -418,7 +411,7 @@ Public Class NAPEXTag96
         If String.IsNullOrEmpty(RawURI) Then
             Return Nothing
         Else
-            Return TryCast(CObj(TryConvertRawURIToEPCEncoding(RawURI)), NAPEXTag96)
+            Return TryCast(TryConvertRawURIToEPCEncoding(RawURI), NAPEXTag96)
         End If
     End Function
 
@@ -440,9 +433,7 @@ Public Class NAPEXTag96
         Try
             ' Builds "PPPP." followed by the data words as hex with no separators. Six words of
             ' four digits each give 24 hex digits after the dot.
-            Dim _GEN2PC As String = Gen2PC.ToString("X4")
-            Dim _EPCData As String = CStr(ArrayEx.AsString(Of UShort)(EPCData, "X4", ""))
-            Dim TagHex As String = CStr(_GEN2PC & "." & _EPCData)
+            Dim TagHex As String = Gen2PC.ToString("X4") & "." & ArrayEx.AsString(Of UShort)(EPCData, "X4", "")
             Dim Tag As EPCEncoding = Nothing
             EPCEncodingFactory.TryParseHex(TagHex, Tag)
             Return Tag
@@ -479,21 +470,17 @@ Public Class NAPEXTag96
 
             Dim splitStrs() As String = Uri.Split(":"c)(4).Split("."c)
             Dim FilterValue As FilterValues = CType(CByte(splitStrs(0)), FilterValues)
-            Dim TagType As UShort = CType(CUInt(splitStrs(1)), UShort)
-            Dim CompanyCode As UShort = CType(CUInt(splitStrs(2)), UShort)
-            Dim Location As UShort = CType(CUInt(splitStrs(3)), UShort)
+            Dim TagType As UShort = CUShort(splitStrs(1))
+            Dim CompanyCode As UShort = CUShort(splitStrs(2))
+            Dim Location As UShort = CUShort(splitStrs(3))
 
-            Dim Line As UShort = CType(CUInt(splitStrs(4)), UShort)
-            Dim Station As UShort = CType(CUInt(splitStrs(5)), UShort)
-            Dim Year As UShort = CType(CUInt(splitStrs(6)), UShort)
+            Dim Line As UShort = CUShort(splitStrs(4))
+            Dim Station As UShort = CUShort(splitStrs(5))
+            Dim Year As UShort = CUShort(splitStrs(6))
             Dim DOY As UInteger = CUInt(splitStrs(7))
             Dim ReferenceNbr As UInteger = CUInt(splitStrs(8))
 
-            Try
-                Return New NAPEXTag96(FilterValue, TagType, CompanyCode, Location, Line, Station, Year, DOY, ReferenceNbr)
-            Catch ex As Exception
-                Throw ex
-            End Try
+            Return New NAPEXTag96(FilterValue, TagType, CompanyCode, Location, Line, Station, Year, DOY, ReferenceNbr)
         Else
             Throw New TDS.EPCUriInvalidException(EncodingScheme, Uri)
         End If

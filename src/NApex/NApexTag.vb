@@ -26,16 +26,14 @@ Namespace NApex
                 If mEPCData.Length() < 1 Then Throw New Exception("Invalid EPC Data Length")
                 ' The header is the high byte of the first word, so a first word of &H0102 gives
                 ' &H01. Shifting by 8 leaves 0 to 255, so the value always fits in a Byte.
-                Dim headerByte As Byte = mEPCData(0) >> 8
-                Return headerByte
+                Return mEPCData(0) >> 8
             End Get
         End Property
         Public ReadOnly Property SubHeader() As Byte
             Get
                 If mEPCData.Length() < 1 Then Throw New Exception("Invalid EPC Data Length")
                 ' The sub-header is the low byte of the same first word, so &H0102 gives &H02.
-                Dim subHeaderByte As Byte = mEPCData(0) And &HFF
-                Return subHeaderByte
+                Return mEPCData(0) And &HFF
             End Get
         End Property
 
@@ -98,7 +96,7 @@ Namespace NApex
         ''' <param name="NumBits">Size of EPC data</param>
         Protected Sub New(ByVal NumBits As Integer, ByVal AFI As Byte)
             'Work out the Protocol Control. We use Gen2 with AFI () and CI of ()
-            Dim pc As UInt16 = (TDS.Functions.EncodeProtocolControl(TDS.Functions.WordsForNumBits(NumBits), True, AFI))
+            Dim pc As UInt16 = TDS.Functions.EncodeProtocolControl(TDS.Functions.WordsForNumBits(NumBits), True, AFI)
 
             'Format the EPCData array pre-packed with header (if any)
             Dim EPCData() As UInt16 = EPCEncoding.CreateEPCDataArray(TDS.Functions.WordsForNumBits(NumBits))
@@ -112,7 +110,7 @@ Namespace NApex
         ''' </summary>
         Protected Sub New(ByVal NumBits As Integer, ByVal AFI As Byte, ByVal Header As Byte, ByVal SubHeader As Byte)
             'Work out the Protocol Control. We use Gen2 with AFI () and CI of ()
-            Dim pc As UInt16 = (TDS.Functions.EncodeProtocolControl(TDS.Functions.WordsForNumBits(NumBits), True, AFI))
+            Dim pc As UInt16 = TDS.Functions.EncodeProtocolControl(TDS.Functions.WordsForNumBits(NumBits), True, AFI)
 
             'Format the EPCData array pre-packed with header (if any)
             Dim EPCData() As UInt16 = CreateEPCDataArray(TDS.Functions.WordsForNumBits(NumBits), Header, SubHeader)
@@ -128,7 +126,7 @@ Namespace NApex
         ''' <remarks>EPCData array length determines the size of the tag.</remarks>
         Protected Sub New(ByVal NumBits As Integer, ByVal AFI As Byte, ByVal EPCData() As UInt16)
             'Work out the Protocol Control. We use Gen2 with AFI () and CI of ()
-            Dim pc As UInt16 = (TDS.Functions.EncodeProtocolControl(TDS.Functions.WordsForNumBits(NumBits), True, AFI))
+            Dim pc As UInt16 = TDS.Functions.EncodeProtocolControl(TDS.Functions.WordsForNumBits(NumBits), True, AFI)
 
             'Call the main Constructor
             Call InitNApexTag(NumBits, pc, EPCData)
