@@ -67,11 +67,11 @@ Public Class NAPEXTag96
 
     Public Const MinStationValue As ULong = 1
     Public Const MaxStationValue As ULong = 255
-    Public Const MaxStationLength As ULong = 2
+    Public Const MaxStationLength As ULong = 3
 
     Public Const MinYearValue As ULong = 2024
     Public Const MaxYearValue As ULong = 4095
-    Public Const MaxYearLength As ULong = 43
+    Public Const MaxYearLength As ULong = 4
 
     Public Const MinDOYValue As ULong = 1
     Public Const MaxDOYValue As ULong = 366
